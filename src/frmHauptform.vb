@@ -171,7 +171,7 @@ Public Class frmHauptform
         End If
         Datei_Einzeln = My.Computer.FileSystem.ReadAllText(liesmich)
         ' The split is on CR only, so with CRLF line ends each following line still starts with
-        ' LF. That LF is removed further down.
+        ' LF. The comment check skips it, and it is removed from the fields further down.
         Dim s() As String = Datei_Einzeln.Split(Chr(13))
         ' Without any ";" the file holds no entry, so nothing could be checked.
         If s.Length = 0 Or InStr(Datei_Einzeln, ";") = 0 Then
@@ -191,7 +191,7 @@ Public Class frmHauptform
             If i <> 0 Then
                 If Len(s(n)) = 0 Then Exit For
                 ' A leading apostrophe marks a comment line in the list.
-                If Microsoft.VisualBasic.Left(s(n), 1) = "'" Then Continue For
+                If Microsoft.VisualBasic.Left(s(n).TrimStart(Chr(10)), 1) = "'" Then Continue For
                 Try
                     ante = Mid(s(n), i + 1)
                 Catch ex As Exception
