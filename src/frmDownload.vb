@@ -319,7 +319,7 @@ Public Class frmDownload
 
 
                 If j >= 10 Then
-                    iSpeed = 4096 * 5 / (sw.ElapsedMilliseconds / 1000)
+                    iSpeed = 4096 * 10 / (sw.ElapsedMilliseconds / 1000)
                     sw.Reset()
                     j = 0
                 End If
