@@ -24,7 +24,7 @@ Public Class clsTopMostMessageBox
         nullForm.Focus()
         nullForm.BringToFront()
         nullForm.TopMost = True
-        Show = MessageBox.Show(nullForm, message, title, buttons, icons)
+        Show = MessageBox.Show(nullForm, message, title, buttons, icons, defbutton)
         ' MessageBox.Show blocks until the dialog closes, so the owner form can be disposed right
         ' after.
         nullForm.Dispose()

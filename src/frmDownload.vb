@@ -75,6 +75,7 @@ Public Class frmDownload
                     httpResponse = CType(httprequest.GetResponse, HttpWebResponse)
                 Case "FTP"
                     ftprequest = CType(System.Net.WebRequest.Create(lblQuelldatei.Text.Trim), FtpWebRequest)
+                    If Len(CType(lblBenutzername.Text.Trim, String)) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
                     ftprequest.Timeout = 30000
 
                     ftpResponse = CType(ftprequest.GetResponse(), FtpWebResponse)
@@ -104,6 +105,7 @@ Public Class frmDownload
                     Try
                         ftprequest = CType(System.Net.WebRequest.Create(lblQuelldatei.Text.Trim), FtpWebRequest)
                         ftprequest.UsePassive = True
+                        If Len(CType(lblBenutzername.Text.Trim, String)) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
                         ftprequest.Timeout = 30000
 
                         ftpResponse = CType(ftprequest.GetResponse, FtpWebResponse)
@@ -244,7 +246,7 @@ Public Class frmDownload
         Dim j As Integer = 0
         Dim k As Integer = 0
         Dim iRead As Integer
-        Dim totalBytes As Integer = 0
+        Dim totalBytes As Long = 0
 
         Do
             If BGW.CancellationPending = True Then
@@ -264,19 +266,26 @@ Public Class frmDownload
                     'mit Absicht
                 End Try
                 e.Cancel = True
-                Exit Do
+                Exit Sub
             Else
                 sw.Start() 'Stoppuhr für ST-Geschwindigkeit
 
                 Dim b(4096 - 1) As Byte
-                Select Case LinkArt
-                    Case "HTTP"
-                        iRead = httpResponse.GetResponseStream.Read(b, 0, 4096)
+                Try
+                    Select Case LinkArt
+                        Case "HTTP"
+                            iRead = httpResponse.GetResponseStream.Read(b, 0, 4096)
 
-                    Case Else
-                        iRead = ftpResponse.GetResponseStream.Read(b, 0, 4096)
+                        Case Else
+                            iRead = ftpResponse.GetResponseStream.Read(b, 0, 4096)
 
-                End Select
+                    End Select
+                Catch
+                    'Verbindung abgebrochen: Zieldatei und Antwort freigeben, der Fehler geht weiter an RunWorkerCompleted
+                    fs.Close()
+                    If LinkArt = "HTTP" Then httpResponse.Close() Else ftpResponse.Close()
+                    Throw
+                End Try
                 totalBytes += iRead
                 k += 1
 
@@ -592,7 +601,7 @@ Public Class frmDownload
         Dim FWQuelldatei As String
         Dim FWVerzeichnis As String = ""
 
-        FWQuelldatei = "http://www.support-homepage.example/Dateien/AllerexFernwartung.exe"
+        FWQuelldatei = "https://www.support-homepage.example/Dateien/AllerexFernwartung.exe"
         Dim p As New Process
         Aufruf_auch_ohne_Internet_moeglich = False
         Rueckgabewert = Windows.Forms.DialogResult.None

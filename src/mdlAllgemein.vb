@@ -231,10 +231,10 @@ Module mdlAllgemein
                 ' be freed before the fields are used.
                 NetApiBufferFree(lpTods)
                 ' The time fields of TIME_OF_DAY_INFO are UTC and tod_timezone is minutes west of
-                ' UTC, so subtracting it gives local time. TimeSerial carries minute overflow into
-                ' the hours: 10:30 UTC with tod_timezone -60 gives TimeSerial(10, 90, s) = 11:30.
-                Ergebnis = CDate(DateSerial(tipTOD.tod_year, tipTOD.tod_month, tipTOD.tod_day) & " " &
-                    TimeSerial(tipTOD.tod_hours, tipTOD.tod_mins - tipTOD.tod_timezone, tipTOD.tod_secs))
+                ' UTC, so subtracting it gives local time. The TimeSpan carries minute overflow into
+                ' hours and days: 23:30 UTC with tod_timezone -60 gives 00:30 on the next day.
+                Ergebnis = DateSerial(tipTOD.tod_year, tipTOD.tod_month, tipTOD.tod_day).Add(
+                    New TimeSpan(tipTOD.tod_hours, tipTOD.tod_mins - tipTOD.tod_timezone, tipTOD.tod_secs))
                 Return Ergebnis
             End If
 
@@ -243,8 +243,8 @@ Module mdlAllgemein
             If intStatus = 0 Then
                 tipTOD = CType(Marshal.PtrToStructure(lpTods, GetType(TIME_OF_DAY_INFO)), TIME_OF_DAY_INFO)
                 NetApiBufferFree(lpTods)
-                Ergebnis = CDate(DateSerial(tipTOD.tod_year, tipTOD.tod_month, tipTOD.tod_day) & " " &
-                    TimeSerial(tipTOD.tod_hours, tipTOD.tod_mins - tipTOD.tod_timezone, tipTOD.tod_secs))
+                Ergebnis = DateSerial(tipTOD.tod_year, tipTOD.tod_month, tipTOD.tod_day).Add(
+                    New TimeSpan(tipTOD.tod_hours, tipTOD.tod_mins - tipTOD.tod_timezone, tipTOD.tod_secs))
                 Return Ergebnis
             Else
                 Protokoll.WriteEntry("GetNetRemoteTOD: Kann Uhrzeit nicht lesen von: " & strServerName, 999)
@@ -420,7 +420,7 @@ Module mdlAllgemein
     ''' </summary>
     Public Function Atomzeit(Optional sTimeServer As String = "europe.pool.ntb.org") As Date
 
-        Dim oServer As TcpClient
+        Dim oServer As TcpClient = Nothing
         Dim oNet As NetworkStream
         Dim ping As New System.Net.NetworkInformation.Ping
         Dim ServerAntwortet As Boolean = False
@@ -499,6 +499,7 @@ Module mdlAllgemein
                 End If
             Catch ex As Exception
                 Atomzeit = Nothing
+                If oServer IsNot Nothing Then oServer.Close()
             End Try
 
             If Not KeineVerbindung Then
@@ -581,6 +582,7 @@ Module mdlAllgemein
 
         Catch ex As Exception
             Atomzeit = Nothing
+            If oServer IsNot Nothing Then oServer.Close()
         End Try
 
         Return Atomzeit
@@ -693,6 +695,7 @@ Module mdlAllgemein
 
         t = Microsoft.VisualBasic.DateAndTime.Timer
         NetCmd = "net use " & Buchstabe & "  " & Sharename
+        If Len(Benutzername.Trim) > 0 Then NetCmd &= " """ & Kennwort & """ /user:" & Benutzername
 
         iSuccess = Shell(NetCmd, AppWinStyle.MinimizedNoFocus, True, 3000)
 
@@ -1496,6 +1499,7 @@ Wert3:
         s.Close()
         Res.Close()
         Fs.Close()
+        IsDownloadOK = True
 
         Return IsDownloadOK
     End Function
@@ -1759,23 +1763,23 @@ Wert3:
         End Try
 
         Try
-            webfx = Nothing
-        Catch ex As Exception
-
-        End Try
-
-        Try
             webfx.Dispose()
         Catch ex As Exception
 
         End Try
+
         Try
-            rtf = Nothing
+            webfx = Nothing
         Catch ex As Exception
 
         End Try
         Try
             rtf.Dispose()
+        Catch ex As Exception
+
+        End Try
+        Try
+            rtf = Nothing
         Catch ex As Exception
 
         End Try
@@ -1962,7 +1966,7 @@ Wert3:
                 ' Cuts one character, the delimiter after the last value. Line breaks are removed
                 ' so one row stays one line; quotes and apostrophes are doubled.
                 TempStr = Left(TempStr, Len(TempStr) - 1)
-                TempStr = TempStr.Replace(vbTab, " ")
+                If Trennzeichen <> vbTab Then TempStr = TempStr.Replace(vbTab, " ")
                 TempStr = TempStr.Replace(vbCr, "")
                 TempStr = TempStr.Replace(vbLf, "")
                 TempStr = TempStr.Replace(vbCrLf, "")
@@ -2074,7 +2078,7 @@ Wert3:
             Dim Temparray(3) As Byte
             mrng.GetBytes(Temparray)
 
-            Dim num As Integer = CInt(BitConverter.ToUInt32(Temparray, 0) Mod 61UI)
+            Dim num As Integer = CInt(BitConverter.ToUInt32(Temparray, 0) Mod 62UI)
 
             ReturnString &= mytrash(num)
             ' Trennzeichen goes after every TrennerPosition-th character, never after the first or
@@ -2222,17 +2226,16 @@ Wert3:
         Try
             'Sauberung des HTML Strings 
             Dim result As String
-            ' In VB string literals "\r", "\n" and "\t" are two ordinary characters, a backslash
-            ' and a letter, both in String.Replace and in regex replacement texts. Only regex
-            ' patterns read them as control characters. The final Replacestr turns the marker
-            ' "\r\r" into CRLF.
+            ' Line breaks and tabs are the control characters vbCr and vbTab, as the regex patterns
+            ' "\r" and "\t" below read them. The final passes turn a pair of vbCr into CRLF and
+            ' a single vbCr into CRLF as well.
             Dim myStrang As String
             ' Replace carriage returns with spaces. 
-            result = source.Replace("\r", " ")
+            result = source.Replace(vbCr, " ")
             ' Replace line breaks with spaces. 
-            result = result.Replace("\n", " ")
+            result = result.Replace(vbLf, " ")
             ' Remove step-formatting. 
-            result = result.Replace("\t", String.Empty)
+            result = result.Replace(vbTab, String.Empty)
             ' Remove repeating spaces. 
             result = Regex.Replace(result, "( )+", " ")
             ' Remove the header (prepare first by clearing attributes). 
@@ -2248,15 +2251,15 @@ Wert3:
             result = Regex.Replace(result, "(<( )*(/)( )*style( )*>)", "</style>", RegexOptions.IgnoreCase)
             result = Regex.Replace(result, "(<style>).*(</style>)", String.Empty, RegexOptions.IgnoreCase)
             ' Insert tabs in spaces of <td> tags. 
-            result = Regex.Replace(result, "<( )*td([^>])*>", "\t", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*td([^>])*>", vbTab, RegexOptions.IgnoreCase)
             ' Insert line breaks in places of <BR> and <LI> tags. 
-            result = Regex.Replace(result, "<( )*br( )*>", "\r", RegexOptions.IgnoreCase)
-            result = Regex.Replace(result, "<( )*li( )*>", "\r", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*br( )*>", vbCr, RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*li( )*>", vbCr, RegexOptions.IgnoreCase)
             ' Insert line paragraphs (double line breaks) in place 
             ' if <P>, <DIV> and <TR> tags. 
-            result = Regex.Replace(result, "<( )*div([^>])*>", "\r\r", RegexOptions.IgnoreCase)
-            result = Regex.Replace(result, "<( )*tr([^>])*>", "\r\r", RegexOptions.IgnoreCase)
-            result = Regex.Replace(result, "<( )*p([^>])*>", "\r\r", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*div([^>])*>", vbCr & vbCr, RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*tr([^>])*>", vbCr & vbCr, RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "<( )*p([^>])*>", vbCr & vbCr, RegexOptions.IgnoreCase)
             ' Remove any tags that are left. 
             result = Regex.Replace(result, "<[^>]*>", String.Empty, RegexOptions.IgnoreCase)
             ' Replace special characters like &, <, >, " etc. 
@@ -2286,29 +2289,30 @@ Wert3:
             ' Remove excessive lines. 
             ' =============================================== 
             ' First replace all \n control characters with \r. 
-            result = result.Replace("\n", "\r")
+            result = result.Replace(vbLf, vbCr)
             ' Remove all \r-\r until they go away. 
-            result = Regex.Replace(result, "(\r)( )+(\r)", "\r\r", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\r)( )+(\r)", vbCr & vbCr, RegexOptions.IgnoreCase)
             ' Remove all \t-\t until they go away. 
-            result = Regex.Replace(result, "(\t)( )+(\t)", "\t\t", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\t)( )+(\t)", vbTab & vbTab, RegexOptions.IgnoreCase)
             ' Remove all \t-\r until they go away. 
-            result = Regex.Replace(result, "(\t)( )+(\r)", "\t\r", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\t)( )+(\r)", vbTab & vbCr, RegexOptions.IgnoreCase)
             ' Remove all \r-\t until they go away. 
-            result = Regex.Replace(result, "(\r)( )+(\t)", "\r\t", RegexOptions.IgnoreCase)
-            result = Regex.Replace(result, "(\r)(\t)+(\r)", "\r\r", RegexOptions.IgnoreCase)
-            result = Regex.Replace(result, "(\r)(\t)+", "\r\t", RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\r)( )+(\t)", vbCr & vbTab, RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\r)(\t)+(\r)", vbCr & vbCr, RegexOptions.IgnoreCase)
+            result = Regex.Replace(result, "(\r)(\t)+", vbCr & vbTab, RegexOptions.IgnoreCase)
             ' Finally, remove redundant tabs. 
             myStrang = "\r\r\r"
             Dim SS As String
-            SS = "\t\t\t\t\t"
+            SS = StrDup(5, vbTab)
             Dim i As Integer = 0
             Dim max As Integer = result.Length
             For i = 0 To max
-                result = result.Replace(SS, "\t\t\t\t")
+                result = result.Replace(SS, StrDup(4, vbTab))
                 myStrang += "\r"
-                SS += "\t"
+                SS += vbTab
             Next i
-            result = Replacestr(result, "\r\r", vbCrLf)
+            result = Replacestr(result, vbCr & vbCr, vbCrLf)
+            result = Regex.Replace(result, "\r(?!\n)", vbCrLf)
             Return result
 
         Catch ex As Exception
@@ -2374,9 +2378,9 @@ Wert3:
 
     ''' <summary>
     ''' Scales an image to fit inside MaxBreite x Maxhöhe, keeping the aspect ratio, and writes it
-    ''' in the format given by the source extension. Only .jpg, .png, .gif and .bmp are written;
-    ''' other extensions produce no file. Qualität is the JPEG quality from 0 to 100 and applies
-    ''' only to .jpg. An empty Zieldatei, or one equal to Quelldatei, replaces the source.
+    ''' in the format given by the source extension: .jpg and .jpeg, .png, .gif and .bmp by name,
+    ''' any other in the source's own format. Qualität is the JPEG quality from 0 to 100 and applies
+    ''' only to .jpg and .jpeg. An empty Zieldatei, or one equal to Quelldatei, replaces the source.
     ''' </summary>
     Public Sub ResizePicture(ByVal Quelldatei As String, ByVal Zieldatei As String, ByVal MaxBreite As Integer, ByVal Maxhöhe As Integer, Optional ByVal Qualität As Integer = 100, Optional ByVal Upscale As Boolean = False)
 
@@ -2448,7 +2452,7 @@ Wert3:
         g.DrawImage(original, 0, 0, outWidth, outHeight)
 
         'Save thumbnail
-        If imgExt = ".jpg" Then
+        If imgExt = ".jpg" Or imgExt = ".jpeg" Then
             thumbnail.Save(Zieldatei, myImageCodecInfo, myEncoderParameters)
         ElseIf imgExt = ".png" Then
             thumbnail.Save(Zieldatei, ImageFormat.Png)
@@ -2456,6 +2460,8 @@ Wert3:
             thumbnail.Save(Zieldatei, ImageFormat.Gif)
         ElseIf imgExt = ".bmp" Then
             thumbnail.Save(Zieldatei, ImageFormat.Bmp)
+        Else
+            thumbnail.Save(Zieldatei, original.RawFormat)
         End If
 
         'Wenn Quelle und Ziel identisch sind
@@ -3128,7 +3134,7 @@ WERT3:
             Set(ByVal value As DataGridViewCell)
                 ' The template must be a CalendarCell, so every cell of this column uses the
                 ' picker.
-                If value IsNot Nothing AndAlso Not value.[GetType]().IsAssignableFrom(GetType(CalendarCell)) Then
+                If value IsNot Nothing AndAlso Not GetType(CalendarCell).IsAssignableFrom(value.[GetType]()) Then
                     Throw New InvalidCastException("Must be a CalendarCell")
                 End If
                 MyBase.CellTemplate = value
@@ -3147,9 +3153,12 @@ WERT3:
         Public Overrides Sub InitializeEditingControl(ByVal rowIndex As Integer, ByVal initialFormattedValue As Object, ByVal dataGridViewCellStyle As DataGridViewCellStyle)
             MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
             Dim ctl As CalendarEditingControl = CType(DataGridView.EditingControl, CalendarEditingControl)
-            ' The cell value must convert to a date; a new row starts with DateTime.Now from
-            ' DefaultNewRowValue.
-            ctl.Value = CDate(Me.Value)
+            ' A null cell value starts with DateTime.Now from DefaultNewRowValue, as a new row does.
+            If Me.Value Is Nothing OrElse IsDBNull(Me.Value) Then
+                ctl.Value = CDate(Me.DefaultNewRowValue)
+            Else
+                ctl.Value = CDate(Me.Value)
+            End If
         End Sub
 
         Public Overrides ReadOnly Property EditType() As Type
