@@ -94,15 +94,14 @@ Public Class frmHauptform
         ' thread.
         Me.Show()
         Me.Refresh()
-        Dim fehler As Boolean = False
-        Dim DLLCHECK As String = Application.StartupPath & "\Check4DLL.txt"
+        Dim Protokollpfad As String = Application.StartupPath & "\Check4DLL.txt"
 
 
-        If System.IO.File.Exists(DLLCHECK) Then
+        If System.IO.File.Exists(Protokollpfad) Then
             ' The protocol of the previous run is removed so that each run starts a fresh
             ' Check4DLL.txt. A failed delete is ignored.
             Try '-- DLL Überprüfungsdatei löschen, damit sie im nächsten Schritt neu geschrieben wird.
-                System.IO.File.Delete(DLLCHECK)
+                System.IO.File.Delete(Protokollpfad)
             Catch ex As Exception
 
             End Try
@@ -110,7 +109,7 @@ Public Class frmHauptform
         End If
 
         '--- Protokoll öffnen
-        Protokoll = New Protokolldatei(DLLCHECK)
+        Protokoll = New Protokolldatei(Protokollpfad)
         Protokollfunktion = True
 
         Dateicheck()
@@ -150,10 +149,10 @@ Public Class frmHauptform
     ''' </summary>
     Public Sub Dateicheck()
 
-        Dim ante As String = ""
-        Dim post As String = ""
+        Dim quelle As String = ""
+        Dim pruefsumme_liste As String = ""
         Dim zieldatei As String = ""
-        Dim itemname As String = ""
+        Dim pruefsumme_datei As String = ""
         Dim i As Integer = 0
         Dim j As Integer = 0
         Dim liesmich As String = Application.StartupPath & "\DLLCHECK.TXT"
@@ -172,7 +171,7 @@ Public Class frmHauptform
         Datei_Einzeln = My.Computer.FileSystem.ReadAllText(liesmich)
         ' The split is on CR only, so with CRLF line ends each following line still starts with
         ' LF. The comment check skips it, and it is removed from the fields further down.
-        Dim s() As String = Datei_Einzeln.Split(Chr(13))
+        Dim s() As String = Datei_Einzeln.Split(ControlChars.Cr)
         ' Without any ";" the file holds no entry, so nothing could be checked.
         If s.Length = 0 Or InStr(Datei_Einzeln, ";") = 0 Then
             Meldung = "DLL Versionsprüfung: " + vbNewLine
@@ -191,44 +190,44 @@ Public Class frmHauptform
             If i <> 0 Then
                 If Len(s(n)) = 0 Then Exit For
                 ' A leading apostrophe marks a comment line in the list.
-                If Microsoft.VisualBasic.Left(s(n).TrimStart(Chr(10)), 1) = "'" Then Continue For
+                If Microsoft.VisualBasic.Left(s(n).TrimStart(ControlChars.Lf), 1) = "'" Then Continue For
                 Try
-                    ante = Mid(s(n), i + 1)
+                    quelle = Mid(s(n), i + 1)
                 Catch ex As Exception
 
                 End Try
 
                 Try
-                    post = Microsoft.VisualBasic.Left(s(n), i - 1)
+                    pruefsumme_liste = Microsoft.VisualBasic.Left(s(n), i - 1)
                 Catch ex As Exception
 
                 End Try
 
 
-                ante = ante.Replace(Chr(13), "")
-                ante = ante.Replace(Chr(10), "")
+                quelle = quelle.Replace(vbCr, "")
+                quelle = quelle.Replace(vbLf, "")
 
-                post = post.Replace(Chr(13), "")
-                post = post.Replace(Chr(10), "")
+                pruefsumme_liste = pruefsumme_liste.Replace(vbCr, "")
+                pruefsumme_liste = pruefsumme_liste.Replace(vbLf, "")
 
-                '+++++++++++ Itemnamen aus anteseite (Location der Quelldatei) ermitteln
-                i = InStrRev(ante, "\")
+                '+++++++++++ Itemnamen aus quelle (Location der Quelldatei) ermitteln
+                i = InStrRev(quelle, "\")
                 If i = 0 Then
-                    i = InStrRev(ante, "/")
+                    i = InStrRev(quelle, "/")
                 End If
 
                 If i = 0 Then
-                    Meldung = "Da stimmt was nicht mit dem Web-Dateiname: " & ante & " der Name ist ungültig."
+                    Meldung = "Da stimmt was nicht mit dem Web-Dateiname: " & quelle & " der Name ist ungültig."
                     Protokoll.WriteEntry(Meldung, 999)
                     Continue For
                 End If
-                itemname = "" : zieldatei = ""
+                pruefsumme_datei = "" : zieldatei = ""
 
                 ' The dateiname checks stop "", "." and ".." from turning into a target outside
                 ' the startup folder.
-                Dim dateiname As String = System.IO.Path.GetFileName(Mid(ante, i + 1))
+                Dim dateiname As String = System.IO.Path.GetFileName(Mid(quelle, i + 1))
                 If dateiname = "" OrElse dateiname = "." OrElse dateiname = ".." Then
-                    Meldung = "Da stimmt was nicht mit dem Web-Dateiname: " & ante & " der Name ist ungültig."
+                    Meldung = "Da stimmt was nicht mit dem Web-Dateiname: " & quelle & " der Name ist ungültig."
                     Protokoll.WriteEntry(Meldung, 999)
                     Continue For
                 End If
@@ -236,14 +235,14 @@ Public Class frmHauptform
                 ' Every target lands in the startup folder, whatever directory the source names.
                 zieldatei = Application.StartupPath & "\" & dateiname
                 If System.IO.File.Exists(zieldatei) Then
-                    ' For a missing file, itemname stays "" and never matches a non-empty
-                    ' checksum, so the file is downloaded.
-                    itemname = mdlAllgemein.ComputeMD5Hash_of_file(zieldatei, False)
+                    ' For a missing file, pruefsumme_datei stays "" and never matches a
+                    ' non-empty checksum, so the file is downloaded.
+                    pruefsumme_datei = mdlAllgemein.ComputeMD5Hash_of_file(zieldatei, False)
                 End If
 
                 ' This is a plain, case-sensitive string comparison. The checksums in the list
                 ' must be written the same way ComputeMD5Hash_of_file returns them.
-                If post <> itemname Then
+                If pruefsumme_liste <> pruefsumme_datei Then
                     ' Connectivity is checked only once per run. After one successful ping, later
                     ' entries skip it.
                     If Not (check_Internetverbindung) Then
@@ -283,7 +282,7 @@ Public Class frmHauptform
                     f = New frmDownload
                     f.lblBenutzername.Text = ""
                     f.lblKennwort.Text = ""
-                    f.lblQuelldatei.Text = ante
+                    f.lblQuelldatei.Text = quelle
                     f.lblZieldatei.Text = zieldatei
                     f.chkDownload_ist_Bilddatei.Checked = False
                     f.chkAutostartDownload.Checked = True
@@ -301,7 +300,7 @@ Public Class frmHauptform
                     If dr = Windows.Forms.DialogResult.Ignore Then
                         zieldatei = ""
                     ElseIf dr = Windows.Forms.DialogResult.Abort Then
-                        Meldung = "Die Datei " & ante & " konnte nicht geladen werden." & vbNewLine
+                        Meldung = "Die Datei " & quelle & " konnte nicht geladen werden." & vbNewLine
                         Meldung += "Prüfen Sie das Protokoll und / oder kontaktieren Sie Allerex, falls das Programm nicht starten sollte."
                         Protokoll.WriteEntry(Meldung, 999)
                         MessageBox.Show(Meldung)
@@ -309,13 +308,14 @@ Public Class frmHauptform
                     Else
                         '--- Counter überprüfen - Update hat offensichtlich geklappt.
                         If System.IO.File.Exists(zieldatei) Then
-                            ' If the file is still missing, itemname keeps its earlier value,
-                            ' which already differed from post, so this counts as a failure.
-                            itemname = mdlAllgemein.ComputeMD5Hash_of_file(zieldatei, False)
+                            ' If the file is still missing, pruefsumme_datei keeps its earlier
+                            ' value, which already differed from pruefsumme_liste, so this counts
+                            ' as a failure.
+                            pruefsumme_datei = mdlAllgemein.ComputeMD5Hash_of_file(zieldatei, False)
                         End If
 
-                        If post <> itemname Then
-                            Meldung = "Beim Versuch die Datei: " & ante & " zu laden ist ein Fehler aufgetreten." & vbNewLine
+                        If pruefsumme_liste <> pruefsumme_datei Then
+                            Meldung = "Beim Versuch die Datei: " & quelle & " zu laden ist ein Fehler aufgetreten." & vbNewLine
                             Meldung += "Prüfen Sie das Protokoll und / oder kontaktieren Sie Allerex, falls das Programm nicht starten sollte."
                             Protokoll.WriteEntry(Meldung, 999)
                             MessageBox.Show(Meldung)
