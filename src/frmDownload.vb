@@ -28,7 +28,7 @@ Public Class frmDownload
 
         Dim Pfad As String = ""
         Try
-            Pfad = CStr(Path.GetDirectoryName(lblZieldatei.Text.Trim))
+            Pfad = Path.GetDirectoryName(lblZieldatei.Text.Trim)
         Catch ex As Exception
 
         End Try
@@ -47,12 +47,12 @@ Public Class frmDownload
 
 
         Dim LinkArt As String = ""
-        If CType(lblQuelldatei.Text.ToLower.Trim, String).StartsWith("http") = True Then
+        If lblQuelldatei.Text.ToLower.Trim.StartsWith("http") = True Then
             LinkArt = "HTTP"
-        ElseIf CType(lblQuelldatei.Text.ToLower.Trim, String).StartsWith("ftp:") = True Then
+        ElseIf lblQuelldatei.Text.ToLower.Trim.StartsWith("ftp:") = True Then
             LinkArt = "FTP"
         Else
-            Meldung = "Der Downloadlink zeigt nicht auf eine gültige Webseite (fängt weder mit http noch mit ftp an) (" & CType(lblQuelldatei.Text.ToLower.Trim, String) & ")"
+            Meldung = "Der Downloadlink zeigt nicht auf eine gültige Webseite (fängt weder mit http noch mit ftp an) (" & lblQuelldatei.Text.ToLower.Trim & ")"
             Dim BGWProgress As New BGWProgress
             BGWProgress.Meldung = Meldung
             BGW.ReportProgress(0, BGWProgress)
@@ -61,8 +61,8 @@ Public Class frmDownload
             Select Case LinkArt
                 Case "HTTP"
                     httprequest = CType(System.Net.HttpWebRequest.Create(lblQuelldatei.Text.Trim), HttpWebRequest)
-                    Protokoll.WriteEntryProcedure("HTTP Request: " & CType(lblQuelldatei.Text.Trim, String), 10)
-                    If Len(CType(lblBenutzername.Text.Trim, String)) > 0 Then
+                    Protokoll.WriteEntryProcedure("HTTP Request: " & lblQuelldatei.Text.Trim, 10)
+                    If Len(lblBenutzername.Text.Trim) > 0 Then
                         httprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
                         Protokoll.WriteEntryProcedure("HTTP Download mit Zugangsdaten: *" & lblBenutzername.Text & "* und dem Kennwort: *****", 10)
                     End If
@@ -75,7 +75,7 @@ Public Class frmDownload
                     httpResponse = CType(httprequest.GetResponse, HttpWebResponse)
                 Case "FTP"
                     ftprequest = CType(System.Net.WebRequest.Create(lblQuelldatei.Text.Trim), FtpWebRequest)
-                    If Len(CType(lblBenutzername.Text.Trim, String)) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
+                    If Len(lblBenutzername.Text.Trim) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
                     ftprequest.Timeout = 30000
 
                     ftpResponse = CType(ftprequest.GetResponse(), FtpWebResponse)
@@ -105,7 +105,7 @@ Public Class frmDownload
                     Try
                         ftprequest = CType(System.Net.WebRequest.Create(lblQuelldatei.Text.Trim), FtpWebRequest)
                         ftprequest.UsePassive = True
-                        If Len(CType(lblBenutzername.Text.Trim, String)) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
+                        If Len(lblBenutzername.Text.Trim) > 0 Then ftprequest.Credentials = New NetworkCredential(lblBenutzername.Text, lblKennwort.Text)
                         ftprequest.Timeout = 30000
 
                         ftpResponse = CType(ftprequest.GetResponse, FtpWebResponse)
@@ -385,7 +385,7 @@ Public Class frmDownload
         End If
     End Sub
 
-    Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmDownload_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         lblMeldung.Text = ""
         lblGeschwindigkeit.Text = ""
         lblDateigroesse.Text = ""
@@ -417,14 +417,14 @@ Public Class frmDownload
             If Val(BGWProgress.Meldung) < 0 Then
                 lblGeschwindigkeit.Text = "Geschwindigkeit wird berechnet..."
             Else
-                lblGeschwindigkeit.Text = CStr(Math.Round(CDbl(Val(BGWProgress.Meldung)) / 1024, 2)) & " KB/s"
+                lblGeschwindigkeit.Text = CStr(Math.Round(Val(BGWProgress.Meldung) / 1024, 2)) & " KB/s"
             End If
 
             If BGWProgress.Rekordanzahl = 100 Then
                 PBFortschritt.Value += 1
                 lblDateigroesse.Visible = False
                 lblDateigroesse_Text.Visible = True
-                lblDateigroesse_Text.Text = "Bereits geladen: " & CStr(Math.Round(CDbl(BGWProgress.Counter) / 1024, 2)) & " KB"
+                lblDateigroesse_Text.Text = "Bereits geladen: " & CStr(Math.Round(BGWProgress.Counter / 1024, 2)) & " KB"
                 PBFortschritt.Style = ProgressBarStyle.Marquee
                 If PBFortschritt.Value = 99 Then PBFortschritt.Value = 1
             Else
@@ -436,7 +436,7 @@ Public Class frmDownload
                 lblDateigroesse.Visible = True
                 lblDateigroesse_Text.Visible = True
 
-                lblDateigroesse.Text = CStr(Math.Round(CDbl(BGWProgress.Rekordanzahl) / 1024, 2)) & " KB"
+                lblDateigroesse.Text = CStr(Math.Round(BGWProgress.Rekordanzahl / 1024, 2)) & " KB"
             End If
 
         ElseIf BGWProgress.Art = BGWProgressArt.FEHLER Then
@@ -596,34 +596,34 @@ Public Class frmDownload
     Sub Fernwartung_starten()
         Dim StartDatei As String = System.Windows.Forms.Application.StartupPath & "\AllerexFernwartung.exe"
         Dim Rueckgabewert As System.Windows.Forms.DialogResult
-        Dim Aufruf_auch_ohne_Internet_moeglich As Boolean
+        Dim check_Internetverbindung As Boolean
         Dim FWZieldatei As String = CommonAppDataFolder & "\AllerexFernwartung.exe"
         Dim FWQuelldatei As String
-        Dim FWVerzeichnis As String = ""
+        Dim FWProgrammdatei As String = ""
 
         FWQuelldatei = "https://www.support-homepage.example/Dateien/AllerexFernwartung.exe"
         Dim p As New Process
-        Aufruf_auch_ohne_Internet_moeglich = False
+        check_Internetverbindung = False
         Rueckgabewert = Windows.Forms.DialogResult.None
 
         If IO.File.Exists(StartDatei) = True Then
-            FWVerzeichnis = StartDatei
+            FWProgrammdatei = StartDatei
         End If
 
 
 
-        If FWVerzeichnis = "" Then
+        If FWProgrammdatei = "" Then
             'nicht vorhanden  (download --> u.U neueste version)
 
             If IO.File.Exists(FWZieldatei) = True Then
-                FWVerzeichnis = FWZieldatei
+                FWProgrammdatei = FWZieldatei
             End If
 
         End If
 
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 
-        If FWVerzeichnis = "" Then
+        If FWProgrammdatei = "" Then
 
             Meldung = "Fernwartung im lokal nicht gefunden - es wird versucht diese aus dem Internet nachzuladen."
             Try
@@ -633,13 +633,13 @@ Public Class frmDownload
             End Try
             Try
                 If My.Computer.Network.Ping("www.google.de", 100) = True Then
-                    Aufruf_auch_ohne_Internet_moeglich = True
+                    check_Internetverbindung = True
                 End If
             Catch ex As Exception
-                Aufruf_auch_ohne_Internet_moeglich = False
+                check_Internetverbindung = False
             End Try
 
-            If Aufruf_auch_ohne_Internet_moeglich = False Then
+            If check_Internetverbindung = False Then
                 Meldung = "Kann die notwendige Fernwartungsdatei nicht laden - ein Ping auf www.google.de hat nicht funktioniert - möglicherweise besteht keine Internetverbindung." & vbCrLf
                 Meldung = Meldung & "Bitte laden Sie die Datei über die Homepage: www.support-homepage.example" & VbCrLf
 
@@ -702,22 +702,22 @@ Public Class frmDownload
                 Exit Sub
             End If
 
-            FWVerzeichnis = FWZieldatei
+            FWProgrammdatei = FWZieldatei
         Else
             Try
-                Protokoll.WriteEntry("Fernwartung wird gestartet aus diesem Ordner: " & FWVerzeichnis, 999)
+                Protokoll.WriteEntry("Fernwartung wird gestartet aus diesem Ordner: " & FWProgrammdatei, 999)
             Catch
 
             End Try
-        End If  'FWVerzeichnis = ""
+        End If  'FWProgrammdatei = ""
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 
-        If FWVerzeichnis = "" Then
+        If FWProgrammdatei = "" Then
             Exit Sub
         End If
 
         Try
-            p.StartInfo.FileName = FWVerzeichnis
+            p.StartInfo.FileName = FWProgrammdatei
             p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             p.Start()
         Catch exP1 As Exception
@@ -727,7 +727,7 @@ Public Class frmDownload
             Catch
 
             End Try
-            p.StartInfo.FileName = System.IO.Path.GetDirectoryName(FWVerzeichnis)
+            p.StartInfo.FileName = System.IO.Path.GetDirectoryName(FWProgrammdatei)
             p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             p.Start()
         End Try
