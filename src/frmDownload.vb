@@ -408,7 +408,6 @@ Public Class frmDownload
     End Sub
 
     Private Sub BGWDownload_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles BGWDownload.ProgressChanged
-        Dim BGW As BackgroundWorker = CType(sender, BackgroundWorker)
         Dim BGWProgress As BGWProgress = CType(e.UserState, BGWProgress)
 
 

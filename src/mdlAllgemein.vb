@@ -132,9 +132,8 @@ Module mdlAllgemein
     ''' comes back.
     ''' </summary>
     Public Function getshortname(ByVal slongfilename As String) As String
-        Dim lrc As Integer
         Dim sShortPathName As New System.Text.StringBuilder(260)
-        lrc = GetShortPathName(slongfilename, sShortPathName, sShortPathName.Capacity)
+        GetShortPathName(slongfilename, sShortPathName, sShortPathName.Capacity)
         Return sShortPathName.ToString
     End Function
 
@@ -368,19 +367,17 @@ Module mdlAllgemein
     ''' </summary>
     Public Function DOS_To_ANSI(ByVal sText As String) As String
         Dim sBuf As String
-        Dim lRet As Long
 
         sBuf = Space(Len(sText))
-        lRet = OemToChar(sText, sBuf)
+        OemToChar(sText, sBuf)
         Return sBuf
     End Function
 
     Public Function ANSI_To_DOS(ByVal sText As String) As String
         Dim sBuf As String
-        Dim lRet As Long
 
         sBuf = Space(Len(sText))
-        lRet = CharToOem(sText, sBuf)
+        CharToOem(sText, sBuf)
         Return sBuf
     End Function
 
@@ -468,8 +465,7 @@ Module mdlAllgemein
                         Dim STIME As String = TimeString.ToString()
 
                         If STIME.Contains(" ") Then
-                            Dim str As String = STIME
-                            Dim result() As String = str.Split(" "c)
+                            Dim result() As String = STIME.Split(" "c)
                             ' Expects the date as yy-MM-dd in the second field and the time as
                             ' HH:mm:ss in the third, each exactly 8 characters; any other reply
                             ' layout leaves the result unset.
@@ -557,7 +553,6 @@ Module mdlAllgemein
                 ' 1900-01-01 00:04:16.
                 Dim spanTime As TimeSpan = TimeSpan.FromSeconds(s)
 
-                Dim sek As Long = DateDiff(DateInterval.Second, System.DateTime.UtcNow, New DateTime(1900, 1, 1).Add(spanTime))
                 'DIES IST DIE AKTUELLE UHRZEIT
                 Atomzeit = New DateTime(1900, 1, 1).Add(spanTime)
 
@@ -689,7 +684,6 @@ Module mdlAllgemein
     Public Function LWVerbinden(ByVal Buchstabe As String, ByVal Sharename As String, ByVal Benutzername As String, ByVal Kennwort As String) As Boolean
 
         Dim NetCmd As String
-        Dim iSuccess As Integer
         Dim t As Double
 
 
@@ -697,7 +691,7 @@ Module mdlAllgemein
         NetCmd = "net use " & Buchstabe & "  " & Sharename
         If Len(Benutzername.Trim) > 0 Then NetCmd &= " """ & Kennwort & """ /user:" & Benutzername
 
-        iSuccess = Shell(NetCmd, AppWinStyle.MinimizedNoFocus, True, 3000)
+        Shell(NetCmd, AppWinStyle.MinimizedNoFocus, True, 3000)
 
 WERT1:
         ' t is taken before Shell, so the time spent in Shell counts toward the three seconds of
@@ -756,7 +750,6 @@ Wert3:
 
         Dim nHrs As Long
         Dim nMins As Long
-        Dim nSecs As Long
 
         nHrs = nSeks \ 3600 : nSeks = nSeks Mod 3600
         nMins = nSeks \ 60 : nSeks = nSeks Mod 60
@@ -1851,8 +1844,6 @@ Wert3:
         Dim n As Integer = 0 'Aktuelle Rekordnummer
         Dim TempString As String = ""
         Dim AnzahlDatensätze As Integer = 0
-        Dim Headerzeile As String
-        Dim Exportzeile As String
 
         If Trennzeichen = "" Then Trennzeichen = ","
         ' "{TAB}" is how a tab delimiter is passed as text.
@@ -1861,7 +1852,6 @@ Wert3:
         n = 0
 
         AnzahlDatensätze = 0
-        Exportzeile = ""
         TempStr = ""
 
         'Gibt es überhaupt die angeforderte Tabelle?
@@ -1926,7 +1916,6 @@ Wert3:
             ' The Replace above looks only at the last character, so it strips the trailing
             ' delimiter only when the delimiter is one character long. Column names keep any
             ' delimiter they contain.
-            Headerzeile = sb.ToString
             Try
                 sw.WriteLine(sb.ToString)
             Catch ex As Exception
@@ -1950,9 +1939,7 @@ Wert3:
             n += 1
             TempStr = ""
             For Each obj2 In obj.ItemArray
-                Dim TempObj As Object
-                TempObj = obj2
-                TempString = Trim(StringNOTDBNull(TempObj))
+                TempString = Trim(StringNOTDBNull(obj2))
                 If Trennzeichen = "*" Then
                     ' A delimiter inside a value would split the field, so it becomes "*", or ";"
                     ' when "*" is the delimiter. Example with ";": "a;b" is written as "a*b".
@@ -2052,7 +2039,6 @@ Wert3:
     Public Function ConvertString2SecureString(ByVal Eingabestring As String) As System.Security.SecureString
         Dim secString As New System.Security.SecureString
         Dim c As Char
-        Dim i As Integer = 0
 
         For Each c In Eingabestring
             secString.AppendChar(c)
@@ -2229,7 +2215,6 @@ Wert3:
             ' Line breaks and tabs are the control characters vbCr and vbTab, as the regex patterns
             ' "\r" and "\t" below read them. The final passes turn a pair of vbCr into CRLF and
             ' a single vbCr into CRLF as well.
-            Dim myStrang As String
             ' Replace carriage returns with spaces. 
             result = source.Replace(vbCr, " ")
             ' Replace line breaks with spaces. 
@@ -2301,14 +2286,12 @@ Wert3:
             result = Regex.Replace(result, "(\r)(\t)+(\r)", vbCr & vbCr, RegexOptions.IgnoreCase)
             result = Regex.Replace(result, "(\r)(\t)+", vbCr & vbTab, RegexOptions.IgnoreCase)
             ' Finally, remove redundant tabs. 
-            myStrang = "\r\r\r"
             Dim SS As String
             SS = StrDup(5, vbTab)
             Dim i As Integer = 0
             Dim max As Integer = result.Length
             For i = 0 To max
                 result = result.Replace(SS, StrDup(4, vbTab))
-                myStrang += "\r"
                 SS += vbTab
             Next i
             result = Replacestr(result, vbCr & vbCr, vbCrLf)
@@ -2420,8 +2403,8 @@ Wert3:
         Dim original As System.Drawing.Image = System.Drawing.Image.FromFile(Quelldatei, True)
 
         'Get Height & Width of uploaded picture
-        h1 = CDbl(Maxhöhe / original.Height)
-        w1 = CDbl(MaxBreite / original.Width)
+        h1 = Maxhöhe / original.Height
+        w1 = MaxBreite / original.Width
 
         ' The smaller factor wins so both sides fit. Example: 4000 x 3000 into 800 x 800 gives
         ' 0.267 and 0.2, so 0.2 and 800 x 600.
@@ -2819,7 +2802,6 @@ WERT3:
         '*FR106
         'Wandelt eine Liste von Strings in einen String - abgetrennt durch das Trennzeichen
         Dim sb As New System.Text.StringBuilder
-        Dim Ergebnis As String = ""
         Dim i As Integer = 0
 
         ' No separator after the last item: "a", "b", "c" with ';' give "a;b;c".
@@ -2844,7 +2826,6 @@ WERT3:
         ' 1 for Ascending and 2 for Descending. Example: "1/100$0/80$|Name|1".
         Dim Ergebnis As String = String.Empty
         Dim i As Integer = 0
-        Dim sorted As String = String.Empty
 
         For i = 0 To dgv.Columns.Count - 1
             Ergebnis &= dgv.Columns(i).DisplayIndex.ToString
@@ -3012,7 +2993,6 @@ WERT3:
     ''' </summary>
     Public Function DateinameKorrektur(ByVal Dateiname As String) As String
         Dim i As Integer = 0
-        Dim Tempdateiname As String = "" 'Dies nur vorbelegen
         Dateiname = Dateiname.Replace("/", "")
         Dateiname = Dateiname.Replace("\", "")
         Dateiname = Dateiname.Replace(":", "")
