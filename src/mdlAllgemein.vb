@@ -471,14 +471,14 @@ Module mdlAllgemein
                             ' layout leaves the result unset.
                             If result(1).Length = 8 AndAlso result(2).Length = 8 Then
                                 'TimeString = 58950 14-11-07 16:25:21 00 0 0 608,5 UTC(NIST) *
-                                'TOBREMOVE1 = 14-11-07
-                                'TOBREMOVE2 = 16:25:21
-                                Dim TOBREMOVE1 = Split(result(1), "-")
-                                Dim TOBREMOVE2 = Split(result(2), ":")
+                                'Datumsteile = 14-11-07
+                                'Zeitteile = 16:25:21
+                                Dim Datumsteile = Split(result(1), "-")
+                                Dim Zeitteile = Split(result(2), ":")
                                 ' The two-digit year is read as 20yy. The example reply marks its
                                 ' time as UTC, which is why the local offset is added below.
-                                Atomzeit = New Date(2000 + CInt(TOBREMOVE1(0)), CInt(TOBREMOVE1(1)), CInt(TOBREMOVE1(2)),
-                                                        CInt(TOBREMOVE2(0)), CInt(TOBREMOVE2(1)), CInt(TOBREMOVE2(2)))
+                                Atomzeit = New Date(2000 + CInt(Datumsteile(0)), CInt(Datumsteile(1)), CInt(Datumsteile(2)),
+                                                        CInt(Zeitteile(0)), CInt(Zeitteile(1)), CInt(Zeitteile(2)))
                                 'Sommerzeit einbauen
                                 Dim dtutc1 As Integer
                                 ' The offset comes from "zzzz", for example "+02:00"; its first
@@ -693,16 +693,15 @@ Module mdlAllgemein
 
         Shell(NetCmd, AppWinStyle.MinimizedNoFocus, True, 3000)
 
-WERT1:
+Laufwerk_pruefen:
         ' t is taken before Shell, so the time spent in Shell counts toward the three seconds of
         ' polling; the drive is checked every 100 ms with DoEvents in between.
         If t + 3 > Microsoft.VisualBasic.DateAndTime.Timer Then
-Wert3:
             If System.IO.Directory.Exists(Buchstabe) = True Then
             Else
                 System.Windows.Forms.Application.DoEvents()
                 System.Threading.Thread.Sleep(100)
-                GoTo WERT1
+                GoTo Laufwerk_pruefen
             End If
         End If
 
@@ -1318,7 +1317,7 @@ Wert3:
     ''' </summary>
     Public Function SendSMTPeMail(ByVal Mailto As String, ByVal mailfrom As String, ByVal subject As String, ByVal mailText As String, ByVal smtpserver As String, Optional ByVal prio As Integer = 1, Optional ByVal bcc As Mail.MailAddressCollection = Nothing, Optional ByVal authuser As String = "", Optional ByVal authpassword As String = "", Optional ByVal SMTPPort As Integer = 25, Optional ByVal Attach As String = "") As String
 
-        Dim mailAdress As Integer = 0
+        Dim Anhangnummer As Integer = 0
         Dim arr() As String
         Dim Absender As MailAddress = Nothing
         Dim Empfaenger As MailAddress = Nothing
@@ -1377,12 +1376,12 @@ Wert3:
 
             If Attach <> "" Then
                 arr = Split(Attach, "|")
-                For mailAdress = 0 To arr.Length - 1
+                For Anhangnummer = 0 To arr.Length - 1
                     Try
-                        .Attachments.Add(New Attachment(arr(mailAdress)))
+                        .Attachments.Add(New Attachment(arr(Anhangnummer)))
                     Catch ex As Exception
                     End Try
-                Next mailAdress
+                Next Anhangnummer
             End If
         End With
         Try
@@ -2057,7 +2056,7 @@ Wert3:
 
         Dim ReturnString As String = ""
         Dim ReturnInteger As Integer = 0
-        Dim mytrash As String = "abcdefghijklmnopqrstuvwxyzABCEDFGHIJKLMNOPQRSTUVWXYZ1234567890"
+        Dim Alphabet As String = "abcdefghijklmnopqrstuvwxyzABCEDFGHIJKLMNOPQRSTUVWXYZ1234567890"
         'This string holds all possible values
 
         For ReturnInteger = 0 To length - 1
@@ -2066,7 +2065,7 @@ Wert3:
 
             Dim num As Integer = CInt(BitConverter.ToUInt32(Temparray, 0) Mod 62UI)
 
-            ReturnString &= mytrash(num)
+            ReturnString &= Alphabet(num)
             ' Trennzeichen goes after every TrennerPosition-th character, never after the first or
             ' the last: length 8, position 4, "-" gives "abcd-efgh"; position 1 with length 3
             ' gives "ab-c".
@@ -2418,7 +2417,7 @@ Wert3:
         ' replaced anyway there is nothing to change, so drawing and saving are skipped and the
         ' file stays untouched.
         If Not Upscale And ratio >= 1 Then
-            If Overwrite = True Then GoTo Wert1 'Wenn es keine Größenveränderung gibt und das Vorschaubild 1:1 ins Upload-Verzeichnis kopiert werden soll, dann abbrechen
+            If Overwrite = True Then GoTo Original_freigeben 'Wenn es keine Größenveränderung gibt und das Vorschaubild 1:1 ins Upload-Verzeichnis kopiert werden soll, dann abbrechen
             outWidth = original.Width
             outHeight = original.Height
         Else
@@ -2483,7 +2482,6 @@ Wert3:
 
         End If
 
-Wert2:
         Try
             thumbnail.Dispose()
         Catch ex As Exception
@@ -2508,7 +2506,7 @@ Wert2:
         Catch ex As Exception
 
         End Try
-Wert1:
+Original_freigeben:
         Try
             original.Dispose()
         Catch ex As Exception
@@ -2537,7 +2535,6 @@ Wert1:
         Catch ex As Exception
 
         End Try
-WERT3:
 
     End Sub
 
