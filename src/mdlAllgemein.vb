@@ -783,7 +783,6 @@ Laufwerk_pruefen:
     ''' division by zero; results over 24 hours wrap.
     ''' </summary>
     Public Function Restzeitberechnung(ByVal Startzeit_Aktueller_Vorgang As DateTime, ByVal Gesamtanzahl As Long, ByVal Anzahl_bereits_abgearbeitet As Long) As String
-        '*FROM202
         'Die Startzeit von vor X Sekunden
         '0-basierender Vorgang - also 0 =erster bis count-1=letzter
         'Die Gesamtanzahl der zu bearbeitenden Datensätze
@@ -2343,7 +2342,6 @@ Laufwerk_pruefen:
     'Checks whether a string contains only a list of valid characters
     Public Function CheckForInvalidChars(ByVal txt As String, _
     ByVal validChars As String, ByVal ReplaceChar As Char) As String
-        '*FROM180
         Dim newtxt As String = txt
 
         ' Each character outside validChars is replaced everywhere in the text: "a-b_c" with "abc"
@@ -2583,7 +2581,6 @@ Original_freigeben:
     '   Retrieve all filnames within given path (matching to pattern).
     ' =========================================================================================
     Public Function GetAllFilenamesInPath(ByVal path As String, ByVal pattern As String, ByRef arr As ArrayList, Optional ByVal Rekursiv As Boolean = True) As Boolean
-        '*FR89
 
         GetAllFilenamesInPath = True
         Dim Unterpfad As String
@@ -2620,7 +2617,6 @@ Original_freigeben:
     ''' Opens the Protokoll folder under CommonAppDataFolder in the shell; errors are ignored.
     ''' </summary>
     Public Sub Protokollordneröffnen()
-        '*FR108
         Dim objProcessStartinfo As New ProcessStartInfo
         Try
             objProcessStartinfo.FileName() = CommonAppDataFolder & "\Protokoll"
@@ -2796,7 +2792,6 @@ Original_freigeben:
     End Function
 
     Public Function ListOf2String(ByVal Liste As List(Of String), ByVal Trenner As Char) As String
-        '*FR106
         'Wandelt eine Liste von Strings in einen String - abgetrennt durch das Trennzeichen
         Dim sb As New System.Text.StringBuilder
         Dim i As Integer = 0
@@ -2954,12 +2949,10 @@ Original_freigeben:
     End Function
 
     Public Function ComputeMD5Hash_of_file(ByVal fileName As String, Optional ByVal bitbase64 As Boolean = False) As String
-        '*frmcheck003
         Return ComputeHash_of_File(fileName, New MD5CryptoServiceProvider, bitbase64)
     End Function
 
     Public Function ComputeSHA1Hash_of_File(ByVal fileName As String, Optional ByVal bitbase64 As Boolean = False) As String
-        '*frmcheck003
         Return ComputeHash_of_File(fileName, New SHA1CryptoServiceProvider, bitbase64)
     End Function
 
