@@ -15,7 +15,6 @@ Imports System.Text
 Imports System.Text.Encoding
 Imports System.Math
 Imports System.Security.Cryptography
-Imports System.ComponentModel.SortDirection
 
 Module mdlAllgemein
 
@@ -2644,7 +2643,7 @@ Original_freigeben:
         myProcess = New Process
         myProcess.EnableRaisingEvents = True
         myProcess.StartInfo.FileName = PDFFile
-        myProcess.StartInfo.Arguments = Chr(34) & Printername & Chr(34)
+        myProcess.StartInfo.Arguments = ControlChars.Quote & Printername & ControlChars.Quote
         myProcess.StartInfo.Verb = "PrintTo"
         myProcess.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
         myProcess.StartInfo.CreateNoWindow = True
@@ -2766,9 +2765,9 @@ Original_freigeben:
             Clipboard.SetText("https://goo.gl/66yZR")
         Catch ex As Exception
         End Try
-        Meldung = "Die notwendige Komponente zum Einlesen von Office 2007/2010 Dateiformaten wurde nicht gefunden." & Chr(13) & Chr(10)
-        Meldung += "Bitte laden Sie die Komponente unter folgender Adresse herunter und installieren Sie diese: " & Chr(13) & Chr(10) & Chr(13) & Chr(10)
-        Meldung += "https://www.microsoft.com/de-DE/download/details.aspx?id=23734" & Chr(13) & Chr(10) & Chr(13) & Chr(10)
+        Meldung = "Die notwendige Komponente zum Einlesen von Office 2007/2010 Dateiformaten wurde nicht gefunden." & vbCrLf
+        Meldung += "Bitte laden Sie die Komponente unter folgender Adresse herunter und installieren Sie diese: " & vbCrLf & vbCrLf
+        Meldung += "https://www.microsoft.com/de-DE/download/details.aspx?id=23734" & vbCrLf & vbCrLf
         Meldung += "oder" & vbCrLf
         Meldung += "https://www.microsoft.com/de-ch/download/details.aspx?id=13255" & vbCrLf
         Meldung += "Beim Bestätigen wird sich der Standardinternetbrowser öffnen." & vbCrLf
@@ -2780,7 +2779,7 @@ Original_freigeben:
         Try
             Process.Start("https://www.microsoft.com/de-DE/download/details.aspx?id=23734")
         Catch ex As Exception
-            Meldung = "Ein Fehler ist aufgetreten: " & ex.Message & Chr(13) & Chr(10)
+            Meldung = "Ein Fehler ist aufgetreten: " & ex.Message & vbCrLf
             MessageBox.Show(Meldung, "Fehler",
                        MessageBoxButtons.OK, MessageBoxIcon.Error,
                        MessageBoxDefaultButton.Button1, 0, False)
