@@ -156,7 +156,7 @@ Public Class frmHauptform
         Dim i As Integer = 0
         Dim j As Integer = 0
         Dim liesmich As String = Application.StartupPath & "\DLLCHECK.TXT"
-        Dim Datei_Einzeln As String = ""
+        Dim Dateiinhalt As String = ""
         Dim anzahl_gescheiterter_Downloads As Integer = 0
         Dim check_Internetverbindung As Boolean = False
         Dim f As New frmDownload
@@ -168,12 +168,12 @@ Public Class frmHauptform
             MessageBox.Show(Meldung)
             Exit Sub
         End If
-        Datei_Einzeln = My.Computer.FileSystem.ReadAllText(liesmich)
+        Dateiinhalt = My.Computer.FileSystem.ReadAllText(liesmich)
         ' The split is on CR only, so with CRLF line ends each following line still starts with
         ' LF. The comment check skips it, and it is removed from the fields further down.
-        Dim s() As String = Datei_Einzeln.Split(ControlChars.Cr)
+        Dim s() As String = Dateiinhalt.Split(ControlChars.Cr)
         ' Without any ";" the file holds no entry, so nothing could be checked.
-        If s.Length = 0 Or InStr(Datei_Einzeln, ";") = 0 Then
+        If s.Length = 0 Or InStr(Dateiinhalt, ";") = 0 Then
             Meldung = "DLL Versionsprüfung: " + vbNewLine
             Meldung += liesmich + vbNewLine
             Meldung += "Eine wichtige Prüfdatei konnte nicht geladen werden. Sollte es Probleme beim Ablauf der Software kommen kontaktieren Sie bitte Allerex oder installieren Sie die Anwendung erneut."

@@ -595,17 +595,17 @@ Module mdlAllgemein
 
     End Function
 
-    Public Function ConvertStringArray2ListOfString(ByVal TopNavStringArray As Array) As List(Of String)
+    Public Function ConvertStringArray2ListOfString(ByVal StringArray As Array) As List(Of String)
 
-        Dim TopNavListOfString As New List(Of String)
-        TopNavListOfString.Clear()
+        Dim ListOfString As New List(Of String)
+        ListOfString.Clear()
 
         Dim s As String
-        For Each s In TopNavStringArray
-            TopNavListOfString.Add(s)
+        For Each s In StringArray
+            ListOfString.Add(s)
         Next
 
-        Return TopNavListOfString
+        Return ListOfString
 
     End Function
 
